@@ -1,0 +1,20 @@
+Public Class PasswordDialog
+
+    Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
+
+        Me.DialogResult = Windows.Forms.DialogResult.OK
+        Me.Close()
+
+    End Sub
+
+    Private Sub Cancel_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Cancel_Button.Click
+
+        Me.DialogResult = Windows.Forms.DialogResult.Cancel
+        Me.Close()
+
+    End Sub
+
+    Private Sub lblDetails_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lblDetails.Click
+
+    End Sub
+End Class
