@@ -115,7 +115,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Sub Export()
             Dim lines As List(Of String()) = Content()
             Dim fileName As String = ExportOptions.ExportDestinationOptions.DiskFileName
-            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(fileName)))
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(fileName.Replace("\"c, Path.DirectorySeparatorChar))))
             Select Case ExportOptions.ExportFormatType
                 Case ExportFormatType.PortableDocFormat
                     Using stream As New FileStream(fileName, FileMode.Create)
