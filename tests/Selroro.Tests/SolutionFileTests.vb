@@ -46,6 +46,17 @@ Public Class SolutionFileTests
     End Sub
 
     <Fact>
+    Public Sub WriteDebugUnloadListsActionsWithPasswordsMasked()
+        Dim dumpFile As String = Path.Combine(NewFolder(), "debug.txt")
+        fileIO.writeDebugUnload(Actions(), {New parameterList(0, "Region", "Region", "0", True, "North")}, dumpFile)
+        Dim lines As String() = File.ReadAllLines(dumpFile)
+        Assert.Equal("[Action List]", lines(0))
+        Assert.StartsWith("0&Mail&C:\Reports\orders.rpt&Crystal Report&True&reader&********&sales&dbhost&True&E-mail&", lines(1))
+        Assert.DoesNotContain("secret", lines(1))
+        Assert.Contains("0&Region&Region&0&True&North", lines)
+    End Sub
+
+    <Fact>
     Public Sub ReadSolutionOfAPasswordFileAsksNothingInTheFreeEdition()
         Dim folder As String = NewFolder()
         File.WriteAllText(Path.Combine(folder, "solution.txt"), ";PASSWORD" & vbCrLf & "SaveReport[Keep]=C:\Reports\stock.rpt?saveas=C:\Out\stock.txt&" & vbCrLf)
@@ -121,6 +132,7 @@ Public Class SolutionFileTests
     Public Sub LicenceStaysTheFreeEdition()
         Assert.False(licenseFunctions.validateLicense("1", "A", "Other product"))
         Assert.Equal("Selroro (Free Version)", licenseFunctions.getLicensedVersion())
+        Assert.Equal("", licenseFunctions.getLicensedCompany())
     End Sub
 End Class
 
