@@ -96,9 +96,9 @@ Public Class ReportTests
             "SaveReport[Orders]=" & emptyReport & "?saveas=" & folder & "\out\orders.pdf&",
             "PrintReport[Orders]=" & emptyReport & "?printername=Office&")
         Assert.Equal(0, HandlingWindows(Sub()
-                                            Assert.True(crystalReportsFunctions.emailCrystalReport(crystalReportsFunctions.getCrystalReport(solution.Actions, solution.Parameters, solution.Auth, 0), solution.Actions, 0))
-                                            Assert.True(crystalReportsFunctions.saveCrystalReport(crystalReportsFunctions.getCrystalReport(solution.Actions, solution.Parameters, solution.Auth, 1), solution.Actions, 1))
-                                            Assert.True(crystalReportsFunctions.printCrystalReport(crystalReportsFunctions.getCrystalReport(solution.Actions, solution.Parameters, solution.Auth, 2), solution.Actions, 2))
+                                            Assert.True(crystalReportsFunctions.emailCrystalReport(solution.Report(0), solution.Actions, 0))
+                                            Assert.True(crystalReportsFunctions.saveCrystalReport(solution.Report(1), solution.Actions, 1))
+                                            Assert.True(crystalReportsFunctions.printCrystalReport(solution.Report(2), solution.Actions, 2))
                                         End Sub))
         Assert.False(File.Exists(folder & "\out\orders.pdf"))
         Assert.False(Directory.Exists(folder & "\prints"))
@@ -113,8 +113,8 @@ Public Class ReportTests
             "EmailReport[Orders]=" & ertReport & "?export=Crystal Reports (RPT)&")
         Dim saved, mailed As Object
         Assert.Equal(2, HandlingWindows(Sub()
-                                            saved = crystalReportsFunctions.saveCrystalReport(crystalReportsFunctions.getCrystalReport(solution.Actions, solution.Parameters, solution.Auth, 0), solution.Actions, 0)
-                                            mailed = crystalReportsFunctions.emailCrystalReport(crystalReportsFunctions.getCrystalReport(solution.Actions, solution.Parameters, solution.Auth, 1), solution.Actions, 1)
+                                            saved = crystalReportsFunctions.saveCrystalReport(solution.Report(0), solution.Actions, 0)
+                                            mailed = crystalReportsFunctions.emailCrystalReport(solution.Report(1), solution.Actions, 1)
                                         End Sub))
         Assert.False(saved)
         Assert.False(mailed)

@@ -36,8 +36,8 @@ Public Module TestSupport
             fileIO.readSolution(solutionPath, Actions, Parameters, Settings, Auth)
         End Sub
 
-        Public Function Report() As ReportDocument
-            Return crystalReportsFunctions.getCrystalReport(Actions, Parameters, Auth, 0)
+        Public Function Report(Optional ByVal index As Integer = 0) As ReportDocument
+            Return crystalReportsFunctions.getCrystalReport(Actions, Parameters, Auth, index)
         End Function
     End Class
 
