@@ -143,6 +143,9 @@ Public Class Crypt
             fsTmpOut.Close()
 
         Catch ex As Exception
+            If Not fsFileIn Is Nothing Then fsFileIn.Close()
+            If Not fsTmpOut Is Nothing Then fsTmpOut.Close()
+            File.Delete(TempFile)
             Return ""
         End Try
         Return TempFile

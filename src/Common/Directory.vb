@@ -250,8 +250,10 @@ ByVal Value As Object) As Boolean
             If objSubkey Is Nothing Then objSubkey = objParent.CreateSubKey(SubKeyName)
             'set Value
             objSubkey.SetValue(ValueName, Value)
+            objSubkey.Close()
 
         Catch ex As Exception
+            Return False
         End Try
         Return True
 

@@ -53,6 +53,8 @@ Public Class crystalReportsFunctions
                 MsgBox("Inner Exception: " + ex.InnerException.Message.ToString)
             End If
             MsgBox("Error. Unable to load the Crystal Report file.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly)
+            If ActiveActionList(iRecordNumber).FileType = "Encrypted Report" Then System.IO.File.Delete(PDFTempFileName)
+            crReport.Dispose()
             Return Nothing
         End Try
 
@@ -155,8 +157,8 @@ Public Class crystalReportsFunctions
                         ' Loop through the multi-database array.
                         For j = 0 To ActiveMultiDBAuthList.GetUpperBound(0)
                             If ActiveMultiDBAuthList(j) IsNot Nothing Then
-                                ' Only check the subreport if the list is for the correct database.
-                                If ReportTable.LogOnInfo.ConnectionInfo.DatabaseName = ActiveMultiDBAuthList(j).DatabaseName Then
+                                ' Only check the subreport if the list is for the correct database and action.
+                                If ReportTable.LogOnInfo.ConnectionInfo.DatabaseName = ActiveMultiDBAuthList(j).DatabaseName And ActiveMultiDBAuthList(j).actionID = ActiveActionList(iRecordNumber).ID Then
                                     ' This list item matches, so set the logon.
                                     ReportTable.LogOnInfo.ConnectionInfo.UserID = ActiveMultiDBAuthList(j).DatabaseUser
                                     ReportTable.LogOnInfo.ConnectionInfo.Password = ActiveMultiDBAuthList(j).DatabasePass
@@ -193,7 +195,7 @@ Public Class crystalReportsFunctions
                         crParameterValues = crParameterFieldDefinition.CurrentValues
                         ' Clear the current value.
                         crParameterValues.Clear()
-                        If ActiveParameterList(i).Value.IndexOf(":") = -1 Then
+                        If ActiveParameterList(i).Value.IndexOf(":") = -1 Or ((crParameterFieldDefinition.ParameterValueKind = ParameterValueKind.DateTimeParameter Or crParameterFieldDefinition.ParameterValueKind = ParameterValueKind.TimeParameter) And IsDate(ActiveParameterList(i).Value.Split(",")(0))) Then
                             ' It's a discrete value
                             For j = 0 To ((ActiveParameterList(i).Value.Split(","))).GetUpperBound(0)
                                 crParameterDiscreteValue = New CrystalDecisions.Shared.ParameterDiscreteValue
@@ -231,7 +233,7 @@ Public Class crystalReportsFunctions
 
                                     Else
                                         crParameterRangeValue.StartValue = ActiveParameterList(i).Value.Split(":")(0)
-                                        If ActiveParameterList(i).Value.Split(":")(1) >= ActiveParameterList(i).Value.Split(":")(0) Then
+                                        If If(.ParameterValueKind = ParameterValueKind.NumberParameter Or .ParameterValueKind = ParameterValueKind.CurrencyParameter, Val(ActiveParameterList(i).Value.Split(":")(1)) >= Val(ActiveParameterList(i).Value.Split(":")(0)), ActiveParameterList(i).Value.Split(":")(1) >= ActiveParameterList(i).Value.Split(":")(0)) Then
                                             crParameterRangeValue.EndValue = ActiveParameterList(i).Value.Split(":")(1)
                                         Else
                                             crParameterRangeValue.UpperBoundType = RangeBoundType.NoBound
@@ -261,7 +263,7 @@ Public Class crystalReportsFunctions
                                         Else
 
                                             crParameterRangeValue.StartValue = (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(0)
-                                            If (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(1) >= (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(0) Then
+                                            If If(.ParameterValueKind = ParameterValueKind.NumberParameter Or .ParameterValueKind = ParameterValueKind.CurrencyParameter, Val((ActiveParameterList(i).Value.Split(",")(j)).Split(":")(1)) >= Val((ActiveParameterList(i).Value.Split(",")(j)).Split(":")(0)), (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(1) >= (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(0)) Then
                                                 crParameterRangeValue.EndValue = (ActiveParameterList(i).Value.Split(",")(j)).Split(":")(1)
                                             Else
                                                 crParameterRangeValue.UpperBoundType = RangeBoundType.NoBound
@@ -653,11 +655,14 @@ Public Class crystalReportsFunctions
                     End If
 
                 End With
-                objSMTP.Send(objEmail)
+                Try
+                    objSMTP.Send(objEmail)
+                Finally
+                    ' Disposing the message also disposes its attachments and frees their file
+                    ' handles, also when sending fails. The File.Delete calls further down depend on this.
+                    objEmail.Dispose()
+                End Try
 
-                ' Disposing the message also disposes its attachments and frees their file
-                ' handles. The File.Delete calls further down depend on this.
-                objEmail.Dispose()
             End If
             ' The report is closed and disposed here, so the caller must not use crReport after
             ' this call.

@@ -74,6 +74,8 @@ Public Class crystalReportsFunctions
                 MsgBox("Inner Exception: " & ex.InnerException.Message.ToString)
             End If
             MsgBox("Error. Unable to load the Crystal Report file.", MsgBoxStyle.Exclamation)
+            If ActiveActionList(iRecordNumber).FileType = "Encrypted Report" Then System.IO.File.Delete(sFilename)
+            crReport.Dispose()
             Return Nothing
         End Try
 
@@ -141,10 +143,10 @@ Public Class crystalReportsFunctions
                 Next
 
                 ' With more than one data source connection, only the first one is reset through
-                ' SetConnection. It uses the action's server, database, user and password values
-                ' exactly as they stand, without the empty-value handling applied above.
+                ' SetConnection. It takes the server and database worked out above, so empty action
+                ' values keep the report's own, with the action's user and password.
                 If crReport.DataSourceConnections.Count > 1 Then
-                    crReport.DataSourceConnections.Item(0).SetConnection(ActiveActionList(iRecordNumber).DatabaseServer, ActiveActionList(iRecordNumber).DatabaseDB, _
+                    crReport.DataSourceConnections.Item(0).SetConnection(crConnectionInfo.ServerName, crConnectionInfo.DatabaseName, _
                                                                            ActiveActionList(iRecordNumber).DatabaseUser, ActiveActionList(iRecordNumber).DatabasePassword)
                 End If
 
@@ -179,14 +181,13 @@ Public Class crystalReportsFunctions
                 'Change the DB Connection for Subreports
                 Dim iReportDocument As Integer
                 ' Subreports are walked by index, and their tables get the same credential
-                ' replacement. Entries here are matched on DatabaseName alone, with no actionID
-                ' test.
+                ' replacement, matched on this action's ID and the DatabaseName as above.
                 For iReportDocument = 0 To crReport.Subreports.Count - 1
                     crTables = crReport.Subreports.Item(iReportDocument).Database.Tables
                     For Each crTable In crTables
                         For i As Integer = 0 To ActiveMultiDBAuthList.GetUpperBound(0)
                             If Not ActiveMultiDBAuthList(i) Is Nothing Then
-                                If crTable.LogOnInfo.ConnectionInfo.DatabaseName = ActiveMultiDBAuthList(i).DatabaseName Then
+                                If crTable.LogOnInfo.ConnectionInfo.DatabaseName = ActiveMultiDBAuthList(i).DatabaseName And ActiveMultiDBAuthList(i).actionID = ActiveActionList(iRecordNumber).ID Then
                                     crTable.LogOnInfo.ConnectionInfo.UserID = ActiveMultiDBAuthList(i).DatabaseUser
                                     crTable.LogOnInfo.ConnectionInfo.Password = ActiveMultiDBAuthList(i).DatabasePass
                                     crTable.ApplyLogOnInfo(crTable.LogOnInfo)
@@ -227,9 +228,10 @@ Public Class crystalReportsFunctions
                         crValues.Clear()
 
                         'Check to see if the parameter is a multi-value parameter
-                        If ActiveParameterList(iParameters).Value.IndexOf(":") = -1 Then
+                        If ActiveParameterList(iParameters).Value.IndexOf(":") = -1 Or ((crDefinition.ParameterValueKind = ParameterValueKind.DateTimeParameter Or crDefinition.ParameterValueKind = ParameterValueKind.TimeParameter) And IsDate(ActiveParameterList(iParameters).Value.Split(",")(0))) Then
 
-                            ' The value text takes one of three shapes. With no colon, it is a
+                            ' A DateTime or Time value whose first comma piece is itself a date,
+                            ' clock time included, is taken as discrete values too. The value text takes one of three shapes. With no colon, it is a
                             ' list of discrete values split on commas, e.g. "North,South" gives
                             ' two values. A colon without a comma is one range, e.g. "A:M". A
                             ' colon together with a comma is several ranges, e.g. "A:C,X:Z". Text
@@ -279,11 +281,10 @@ Public Class crystalReportsFunctions
                             Else
                                 crParameterValue.StartValue = ActiveParameterList(iParameters).Value.Split(":")(0)
 
-                                ' For non-date kinds the comparison works on the text, not on
-                                ' numbers. "A:M" keeps M as the end, while "M:A" becomes
-                                ' open-ended from M. Numeric text is compared character by
-                                ' character as well.
-                                If ActiveParameterList(iParameters).Value.Split(":")(1) >= ActiveParameterList(iParameters).Value.Split(":")(0) Then
+                                ' Number and currency kinds compare as numbers, so "2:10" keeps 10
+                                ' as the end. Other kinds compare the text: "A:M" keeps M as the
+                                ' end, while "M:A" becomes open-ended from M.
+                                If If(crDefinition.ParameterValueKind = ParameterValueKind.NumberParameter Or crDefinition.ParameterValueKind = ParameterValueKind.CurrencyParameter, Val(ActiveParameterList(iParameters).Value.Split(":")(1)) >= Val(ActiveParameterList(iParameters).Value.Split(":")(0)), ActiveParameterList(iParameters).Value.Split(":")(1) >= ActiveParameterList(iParameters).Value.Split(":")(0)) Then
                                     crParameterValue.EndValue = ActiveParameterList(iParameters).Value.Split(":")(1)
                                 Else
                                     crParameterValue.UpperBoundType = RangeBoundType.NoBound
@@ -322,7 +323,7 @@ Public Class crystalReportsFunctions
                                 Else
                                     crParameterValue.StartValue = ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(0)
 
-                                    If ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(1) >= ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(0) Then
+                                    If If(crDefinition.ParameterValueKind = ParameterValueKind.NumberParameter Or crDefinition.ParameterValueKind = ParameterValueKind.CurrencyParameter, Val(ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(1)) >= Val(ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(0)), ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(1) >= ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(0)) Then
 
                                         crParameterValue.EndValue = ActiveParameterList(iParameters).Value.Split(",")(iParameterValues).Split(":")(1)
                                     Else
@@ -677,12 +678,12 @@ Public Class crystalReportsFunctions
                 ' True is returned.
                 If ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        ' With a PDF password on a non-free edition, the export goes to the same
+                        ' With a PDF password on a non-free edition and a PDF export, the export goes to the same
                         ' name plus an underscore, e.g. Sales.pdf_, and that file is queued for
                         ' deletion. The encrypted copy is then written under the plain name below.
                         ' Only the trimmed length is tested; the password itself is used
                         ' untrimmed.
-                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 Then
+                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)
                         End If
@@ -707,12 +708,12 @@ Public Class crystalReportsFunctions
                             End If
                         End Try
                     End If
-                    ' The password test runs whatever format was chosen, so PdfReader must be able
-                    ' to open the underscored export as a PDF. The encrypted result goes to temp +
+                    ' The password is applied to PDF exports only, since PdfReader must be able to
+                    ' open the underscored export as a PDF. The encrypted result goes to temp +
                     ' base name + .pdf, with the same text as user and owner password, 128-bit
                     ' strength (True), and AllowScreenReaders as the only permission granted.
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 Then
+                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             Dim password As String = ActiveActionList(iRecordNumber).EmailOptions.pdfPassword
                             Dim ReadPdf As PdfReader = New PdfReader(crDiskFileDestinationOptions.DiskFileName)
                             crDiskFileDestinationOptions.DiskFileName = tempFilePath & fileNameNoExtension & ".pdf"
@@ -720,7 +721,7 @@ Public Class crystalReportsFunctions
                         End If
                     End If
 
-                    Dim objMailMessage As New System.Net.Mail.MailMessage
+                    Using objMailMessage As New System.Net.Mail.MailMessage
                     objMailMessage.IsBodyHtml = True
 
                     ' Because IsBodyHtml is set, line breaks in the configured body become <br>
@@ -839,9 +840,9 @@ Public Class crystalReportsFunctions
                     ' leaves the temp files in place.
                     objSmtpMail.Send(objMailMessage)
 
-                    ' Disposing the message releases the attachment's hold on the exported file.
-                    ' This must happen before the deletes below.
-                    objMailMessage.Dispose()
+                    ' Disposing the message releases the attachment's hold on the exported file,
+                    ' also when sending throws. This must happen before the deletes below.
+                    End Using
 
                 End If
 
@@ -1113,9 +1114,9 @@ Public Class crystalReportsFunctions
                 ' nothing is written and the function still returns True.
                 If ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        ' With a PDF password, the export goes to FileName plus an underscore in
+                        ' With a PDF password and a PDF export, the export goes to FileName plus an underscore in
                         ' the destination folder, and that file is queued for deletion.
-                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 Then
+                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)
                         End If
@@ -1142,7 +1143,7 @@ Public Class crystalReportsFunctions
                         ' The underscored export is read and encrypted to the configured path with
                         ' the same user and owner password and only the AllowScreenReaders
                         ' permission, so the final file keeps the configured name.
-                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 Then
+                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             Dim password As String = ActiveActionList(iRecordNumber).SaveOptions.pdfPassword
                             Dim ReadPdf As PdfReader = New PdfReader(crDiskFileDestinationOptions.DiskFileName)
                             crDiskFileDestinationOptions.DiskFileName = ActiveActionList(iRecordNumber).SaveOptions.DestinationDirectory + "\" + ActiveActionList(iRecordNumber).SaveOptions.FileName

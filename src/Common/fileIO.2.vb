@@ -531,7 +531,7 @@ Public Class fileIO
                                 value = inputLine.Split("?")(1).Split("&")(i).Split("=")(1)
                                 savePathParts = value.Split("\")
                                 SaveFileName = savePathParts(savePathParts.Length - 1)
-                                SaveDestDir = value.Replace("\" + SaveFileName, "")
+                                SaveDestDir = value.Substring(0, value.Length - SaveFileName.Length).TrimEnd(CChar("\"))
                             Case "SaveSupressIfNoRecords"
                                 SaveSupressIfNoRecords = CBool(inputLine.Split("?")(1).Split("&")(i).Split("=")(1))
                             Case "printername"
@@ -546,7 +546,7 @@ Public Class fileIO
                                     value = inputLine.Split("?")(1).Split("&")(i).Split("=")(1)
                                     logPathParts = value.Split("\")
                                     LogFileName = logPathParts(logPathParts.Length - 1)
-                                    LogDirectory = value.Replace("\" + LogFileName, "")
+                                    LogDirectory = value.Substring(0, value.Length - LogFileName.Length).TrimEnd(CChar("\"))
                                 End If
                             Case "pdfPassword"
                                 PDFPassword = inputLine.Split("?")(1).Split("&")(i).Split("=")(1)
@@ -966,7 +966,7 @@ Public Class fileIO
 
     Public Shared Function stringReplace(ByVal inputString As String, ByVal replacements As String)
 
-        If inputString.Split("{").GetUpperBound(0) > 0 Then
+        If Split(inputString, "%{").GetUpperBound(0) > 0 Then
             Dim evaluation As String
 
             evaluation = inputString
@@ -975,7 +975,7 @@ Public Class fileIO
             For Each evaluated As String In Split(evaluation, "%{", -1, CompareMethod.Text)
                 If evaluated.Contains("}%") Then
                     inputString += Evaluator.Evaluate(Left(evaluated, evaluated.IndexOf("}")))
-                    inputString += evaluated.Split("%")(1)
+                    inputString += evaluated.Substring(evaluated.IndexOf("}%") + 2)
                 Else
                     inputString += evaluated
                 End If

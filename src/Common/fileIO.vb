@@ -16,14 +16,14 @@ Namespace Common
 
             Dim i, y As Integer
             For i = 0 To ActiveActionList.GetUpperBound(0)
-                sw.WriteLine(ActiveActionList(i).ID.ToString + "&" & ActiveActionList(i).DisplayName + "&" & ActiveActionList(i).FileName + "&" & ActiveActionList(i).FileType + "&" & ActiveActionList(i).DatabaseLogin.ToString + "&" & ActiveActionList(i).DatabaseUser + "&" & "********&" & ActiveActionList(i).DatabaseDB + "&" & ActiveActionList(i).DatabaseServer + "&" & ActiveActionList(i).ParametersSpecified.ToString + "&" & ActiveActionList(i).Action + "&" & ActiveActionList(i).ViewerOptions.NavigationControls.ToString + "&" & ActiveActionList(i).ViewerOptions.PrintButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ExportButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ZoomControl.ToString + "&" & ActiveActionList(i).ViewerOptions.CloseButton.ToString + "&" & ActiveActionList(i).ViewerOptions.RefreshButton.ToString + "&" & ActiveActionList(i).ViewerOptions.SearchButton.ToString + "&" & ActiveActionList(i).ViewerOptions.DrillDown.ToString + "&" & ActiveActionList(i).ViewerOptions.GroupTree.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsPDF.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsXLS.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsHTMLEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.ViewFullscreen.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefresh.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefreshSpeed.ToString + "&" & ActiveActionList(i).EmailOptions.Recipients + "&" & ActiveActionList(i).EmailOptions.Subject + "&" & ActiveActionList(i).EmailOptions.AttachmentFormat + "&" & ActiveActionList(i).EmailOptions.Body + "&" & ActiveActionList(i).EmailOptions.SMTPServer + "&" & ActiveActionList(i).EmailOptions.SMTPPort.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPAuthentication.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPUser + "&" & "********&" & ActiveActionList(i).EmailOptions.FromAddress + "&" & ActiveActionList(i).EmailOptions.EmailSupressIfNoRecords.ToString + "&" & ActiveActionList(i).EmailOptions.UseSSL.ToString + "&" & ActiveActionList(i).SaveOptions.FileFormat + "&" & ActiveActionList(i).SaveOptions.DestinationDirectory + "&" & ActiveActionList(i).SaveOptions.FileName + "&" & ActiveActionList(i).SaveOptions.SaveSupressIfNoRecords.ToString + "&" & ActiveActionList(i).PrintOptions.PrinterName + "&" & ActiveActionList(i).PrintOptions.PrintOrientation + "&" & ActiveActionList(i).PrintOptions.PrintSupressIfNoRecords.ToString + "&" & ActiveActionList(i).LoggingEnabled.ToString + "&" & ActiveActionList(i).LogDirectory + "&" & ActiveActionList(i).LogFileName)
+                If Not ActiveActionList(i) Is Nothing Then sw.WriteLine(ActiveActionList(i).ID.ToString + "&" & ActiveActionList(i).DisplayName + "&" & ActiveActionList(i).FileName + "&" & ActiveActionList(i).FileType + "&" & ActiveActionList(i).DatabaseLogin.ToString + "&" & ActiveActionList(i).DatabaseUser + "&" & "********&" & ActiveActionList(i).DatabaseDB + "&" & ActiveActionList(i).DatabaseServer + "&" & ActiveActionList(i).ParametersSpecified.ToString + "&" & ActiveActionList(i).Action + "&" & ActiveActionList(i).ViewerOptions.NavigationControls.ToString + "&" & ActiveActionList(i).ViewerOptions.PrintButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ExportButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ZoomControl.ToString + "&" & ActiveActionList(i).ViewerOptions.CloseButton.ToString + "&" & ActiveActionList(i).ViewerOptions.RefreshButton.ToString + "&" & ActiveActionList(i).ViewerOptions.SearchButton.ToString + "&" & ActiveActionList(i).ViewerOptions.DrillDown.ToString + "&" & ActiveActionList(i).ViewerOptions.GroupTree.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsPDF.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsXLS.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsHTMLEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.ViewFullscreen.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefresh.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefreshSpeed.ToString + "&" & ActiveActionList(i).EmailOptions.Recipients + "&" & ActiveActionList(i).EmailOptions.Subject + "&" & ActiveActionList(i).EmailOptions.AttachmentFormat + "&" & ActiveActionList(i).EmailOptions.Body + "&" & ActiveActionList(i).EmailOptions.SMTPServer + "&" & ActiveActionList(i).EmailOptions.SMTPPort.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPAuthentication.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPUser + "&" & "********&" & ActiveActionList(i).EmailOptions.FromAddress + "&" & ActiveActionList(i).EmailOptions.EmailSupressIfNoRecords.ToString + "&" & ActiveActionList(i).EmailOptions.UseSSL.ToString + "&" & ActiveActionList(i).SaveOptions.FileFormat + "&" & ActiveActionList(i).SaveOptions.DestinationDirectory + "&" & ActiveActionList(i).SaveOptions.FileName + "&" & ActiveActionList(i).SaveOptions.SaveSupressIfNoRecords.ToString + "&" & ActiveActionList(i).PrintOptions.PrinterName + "&" & ActiveActionList(i).PrintOptions.PrintOrientation + "&" & ActiveActionList(i).PrintOptions.PrintSupressIfNoRecords.ToString + "&" & ActiveActionList(i).LoggingEnabled.ToString + "&" & ActiveActionList(i).LogDirectory + "&" & ActiveActionList(i).LogFileName)
+            Next
                 If Not ActiveParameterList Is Nothing Then
                     sw.WriteLine("[Parameter List]")
                     For y = 0 To ActiveParameterList.GetUpperBound(0)
-                        sw.WriteLine(ActiveParameterList(y).actionID.ToString + "&" & ActiveParameterList(y).ParameterName + "&" & ActiveParameterList(y).ParameterPrompt + "&" & ActiveParameterList(y).ParameterType + "&" & ActiveParameterList(y).ParameterMultiple.ToString + "&" & ActiveParameterList(y).Value)
+                        If Not ActiveParameterList(y) Is Nothing Then sw.WriteLine(ActiveParameterList(y).actionID.ToString + "&" & ActiveParameterList(y).ParameterName + "&" & ActiveParameterList(y).ParameterPrompt + "&" & ActiveParameterList(y).ParameterType + "&" & ActiveParameterList(y).ParameterMultiple.ToString + "&" & ActiveParameterList(y).Value)
                     Next
                 End If
-            Next
 
             sw.Close()
             fs.Close()
@@ -449,7 +449,7 @@ Namespace Common
                                     tempPath = str.Split(CChar("?"))(1).Split(CChar("&"))(i).Split(CChar("="))(1)
                                     DelimArray = tempPath.Split(CChar("\"))
                                     saveFileName = DelimArray(DelimArray.Length - 1)
-                                    saveAs = tempPath.Replace("\" + saveFileName, "")
+                                    saveAs = tempPath.Substring(0, tempPath.Length - saveFileName.Length).TrimEnd(CChar("\"))
                                 Case "SaveSupressIfNoRecords"
                                     saveSupressIfNoRecords = CBool(str.Split(CChar("?"))(1).Split(CChar("&"))(i).Split(CChar("="))(1))
                                 Case "printername"
@@ -464,7 +464,7 @@ Namespace Common
                                         tempPath = str.Split(CChar("?"))(1).Split(CChar("&"))(i).Split(CChar("="))(1)
                                         DelimArrayVar2 = tempPath.Split(CChar("\"))
                                         logFil = DelimArrayVar2(DelimArrayVar2.Length - 1)
-                                        logDir = tempPath.Replace("\" + logFil, "")
+                                        logDir = tempPath.Substring(0, tempPath.Length - logFil.Length).TrimEnd(CChar("\"))
                                     End If
                                 Case Else
                                     If str.Split(CChar("?"))(1).Split(CChar("&"))(i).Split(CChar("="))(0).IndexOf("param") <> -1 Then
@@ -787,15 +787,15 @@ Namespace Common
         End Function
 
         Public Shared Function stringReplace(ByVal inputString As String, ByVal replacements As String) As Object
-            If inputString.Split(CChar("{")).GetUpperBound(0) > 0 Then
+            If Split(inputString, "%{").GetUpperBound(0) > 0 Then
                 Dim tempString As String = inputString
                 inputString = ""
                 Dim aTokens() As String = Split(tempString, "%{", , CompareMethod.Text)
                 For Each s As String In aTokens
 
                     If s.Contains("}%") Then
-                        inputString = inputString + Evaluator.Evaluate(Left(s, s.IndexOf("}")))
-                        inputString = inputString + s.Split(CChar("%"))(1)
+                        inputString = inputString + Evaluator.Evaluate(Left(s, s.IndexOf("}"))).Replace("/", "-")
+                        inputString = inputString + s.Substring(s.IndexOf("}%") + 2)
                     Else
                         inputString = inputString + s
                     End If
@@ -803,7 +803,7 @@ Namespace Common
                 Next
             Else
                 inputString = inputString.Replace("%CURRENT_DATE%", DateTime.Now.Month.ToString + "-" + DateTime.Now.Day.ToString + "-" + DateTime.Now.Year.ToString)
-                inputString = inputString.Replace("%CURRENT_DATE_TIME%", CStr(DateTime.Now))
+                inputString = inputString.Replace("%CURRENT_DATE_TIME%", CStr(DateTime.Now).Replace("/", "-"))
                 inputString = inputString.Replace("%CURRENT_DAY_NUMBER%", DateTime.Now.Day)
                 inputString = inputString.Replace("%CURRENT_DAY_NUMBER_LEADING_ZERO%", DateTime.Now.ToString("dd"))
                 inputString = inputString.Replace("%CURRENT_DAY_OF_WEEK%", DateTime.Now.DayOfWeek)
@@ -841,7 +841,7 @@ Namespace Common
                     End If
                 End If
             End If
-            Return inputString.Replace("/", "-")
+            Return inputString
         End Function
 
         Public Shared Function DeepCopy(ByVal obj As Object) As Object

@@ -74,6 +74,7 @@ Public Class systemFunctions
             End If
 
             skey.SetValue(ValueName, Value)
+            skey.Close()
             Return True
         Catch ex As Exception
             Return False
@@ -111,7 +112,7 @@ Public Class systemFunctions
 
     '+++ Random Number Generator
     Public Shared Function RandomNumber(ByVal MaxNumber As Integer, Optional ByVal MinNumber As Integer = 0) As Integer
-        Dim rgen As New Random(System.DateTime.Now.Millisecond)
+        Static rgen As New Random()
         ' by default, MinNumber=0
         'assuming Max is non-inclusive...
         Dim tempNum As Integer

@@ -9,7 +9,7 @@ Public Class ReportTests
 
     <Fact>
     Public Sub GetCrystalReportAppliesLoginSavedDataAndParameters()
-        Dim report As ReportDocument = New Solution(folder, "ViewReport[Orders]=" & WriteReport(folder) & "?DiscardSavedData=True&dbserver=newhost&dbdb=newdb&dbuser=newuser&dbpass=newpass&param[Region]=North,South&param[Letters]=A:M&param[Codes]=A:C,X:Z&param[From]=2026-01-01:2026-03-31&").Report()
+        Dim report As ReportDocument = New Solution(folder, "ViewReport[Orders]=" & WriteReport(folder) & "?DiscardSavedData=True&dbserver=newhost&dbdb=newdb&dbuser=newuser&dbpass=newpass&param[Region]=North,South&param[Letters]=A:M&param[Codes]=A:C,X:Z&param[From]=2026-01-01:2026-03-31&param[Count]=2:10&param[At]=2026-01-01 10:30&").Report()
 
         With report.Database.Tables(0).LogOnInfo.ConnectionInfo
             Assert.Equal("newhost newdb newuser newpass", String.Join(" ", .ServerName, .DatabaseName, .UserID, .Password))
@@ -26,6 +26,14 @@ Public Class ReportTests
         Dim from As ParameterRangeValue = report.DataDefinition.ParameterFields("From").CurrentValues(0)
         Assert.Equal(#1/1/2026#, from.StartValue)
         Assert.Equal(#3/31/2026#, from.EndValue)
+        Assert.Equal("2..10", Values(report, "Count"))
+        Assert.Equal(#1/1/2026 10:30#, CType(report.DataDefinition.ParameterFields("At").CurrentValues(0), ParameterDiscreteValue).Value)
+    End Sub
+
+    <Fact>
+    Public Sub LoginWithOnlyUserAndPasswordKeepsTheReportsServer()
+        Dim report As ReportDocument = New Solution(folder, "ViewReport[Orders]=" & WriteReport(folder) & "?dbuser=newuser&dbpass=newpass&").Report()
+        Assert.Equal("dbhost sales newuser", String.Join(" ", report.DataSourceConnections(0).ServerName, report.DataSourceConnections(0).DatabaseName, report.DataSourceConnections(0).UserID))
     End Sub
 
     <Fact>

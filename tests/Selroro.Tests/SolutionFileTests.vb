@@ -69,10 +69,11 @@ Public Class SolutionFileTests
 
     <Fact>
     Public Sub StringReplaceFillsVariablesAndExpressions()
-        Assert.Equal("Acme-West " & Date.Now.ToString("yyyy") & " " & Environment.UserName, fileIO.stringReplace("%Client% %CURRENT_YEAR% %USER_NAME%", "Client=Acme/West"))
+        Assert.Equal("Acme/West " & Date.Now.ToString("yyyy") & " " & Environment.UserName, fileIO.stringReplace("%Client% %CURRENT_YEAR% %USER_NAME%", "Client=Acme/West"))
         Assert.Equal("Acme 2 ", fileIO.stringReplace("%Client% %Count% ", "Client=Acme;Count=2"))
         Assert.Equal("Total 5 items", fileIO.stringReplace("Total %{2+3}% items", ""))
         Assert.Equal("Total  items", fileIO.stringReplace("Total %{2+}% items", ""))
+        Assert.Equal("5 of 100% {x}", fileIO.stringReplace("%{2+3}% of 100% {x}", ""))
     End Sub
 
     <Fact>

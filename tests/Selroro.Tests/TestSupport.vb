@@ -11,6 +11,8 @@ Public Module TestSupport
         "parameter|Letters|StringParameter" & vbLf &
         "parameter|Codes|StringParameter" & vbLf &
         "parameter|From|DateParameter" & vbLf &
+        "parameter|Count|NumberParameter" & vbLf &
+        "parameter|At|DateTimeParameter" & vbLf &
         "row|1|North|10" & vbLf &
         "row|2|South|20"
 
