@@ -659,7 +659,8 @@ Public Class crystalReportsFunctions
                     objSMTP.Send(objEmail)
                 Finally
                     ' Disposing the message also disposes its attachments and frees their file
-                    ' handles, also when sending fails. The File.Delete calls further down depend on this.
+                    ' handles, also when sending fails. The File.Delete calls further down
+                    ' depend on this.
                     objEmail.Dispose()
                 End Try
 

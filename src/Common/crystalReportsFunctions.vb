@@ -231,7 +231,8 @@ Public Class crystalReportsFunctions
                         If ActiveParameterList(iParameters).Value.IndexOf(":") = -1 Or ((crDefinition.ParameterValueKind = ParameterValueKind.DateTimeParameter Or crDefinition.ParameterValueKind = ParameterValueKind.TimeParameter) And IsDate(ActiveParameterList(iParameters).Value.Split(",")(0))) Then
 
                             ' A DateTime or Time value whose first comma piece is itself a date,
-                            ' clock time included, is taken as discrete values too. The value text takes one of three shapes. With no colon, it is a
+                            ' clock time included, is taken as discrete values too. Otherwise the
+                            ' value text takes one of three shapes. With no colon, it is a
                             ' list of discrete values split on commas, e.g. "North,South" gives
                             ' two values. A colon without a comma is one range, e.g. "A:M". A
                             ' colon together with a comma is several ranges, e.g. "A:C,X:Z". Text
@@ -678,8 +679,8 @@ Public Class crystalReportsFunctions
                 ' True is returned.
                 If ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        ' With a PDF password on a non-free edition and a PDF export, the export goes to the same
-                        ' name plus an underscore, e.g. Sales.pdf_, and that file is queued for
+                        ' With a PDF password on a non-free edition and a PDF export, the export
+                        ' goes to the same name plus an underscore, e.g. Sales.pdf_, and that file is queued for
                         ' deletion. The encrypted copy is then written under the plain name below.
                         ' Only the trimmed length is tested; the password itself is used
                         ' untrimmed.
@@ -1114,8 +1115,8 @@ Public Class crystalReportsFunctions
                 ' nothing is written and the function still returns True.
                 If ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        ' With a PDF password and a PDF export, the export goes to FileName plus an underscore in
-                        ' the destination folder, and that file is queued for deletion.
+                        ' With a PDF password and a PDF export, the export goes to FileName plus
+                        ' an underscore in the destination folder, and that file is queued for deletion.
                         If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)

@@ -966,7 +966,7 @@ Public Class fileIO
 
     Public Shared Function stringReplace(ByVal inputString As String, ByVal replacements As String)
 
-        If Split(inputString, "%{").GetUpperBound(0) > 0 Then
+        If inputString.Contains("%{") Then
             Dim evaluation As String
 
             evaluation = inputString

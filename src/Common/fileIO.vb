@@ -18,12 +18,12 @@ Namespace Common
             For i = 0 To ActiveActionList.GetUpperBound(0)
                 If Not ActiveActionList(i) Is Nothing Then sw.WriteLine(ActiveActionList(i).ID.ToString + "&" & ActiveActionList(i).DisplayName + "&" & ActiveActionList(i).FileName + "&" & ActiveActionList(i).FileType + "&" & ActiveActionList(i).DatabaseLogin.ToString + "&" & ActiveActionList(i).DatabaseUser + "&" & "********&" & ActiveActionList(i).DatabaseDB + "&" & ActiveActionList(i).DatabaseServer + "&" & ActiveActionList(i).ParametersSpecified.ToString + "&" & ActiveActionList(i).Action + "&" & ActiveActionList(i).ViewerOptions.NavigationControls.ToString + "&" & ActiveActionList(i).ViewerOptions.PrintButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ExportButton.ToString + "&" & ActiveActionList(i).ViewerOptions.ZoomControl.ToString + "&" & ActiveActionList(i).ViewerOptions.CloseButton.ToString + "&" & ActiveActionList(i).ViewerOptions.RefreshButton.ToString + "&" & ActiveActionList(i).ViewerOptions.SearchButton.ToString + "&" & ActiveActionList(i).ViewerOptions.DrillDown.ToString + "&" & ActiveActionList(i).ViewerOptions.GroupTree.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsPDF.ToString + "&" & ActiveActionList(i).ViewerOptions.OpenAsXLS.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.SendAsHTMLEmail.ToString + "&" & ActiveActionList(i).ViewerOptions.ViewFullscreen.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefresh.ToString + "&" & ActiveActionList(i).ViewerOptions.TimedRefreshSpeed.ToString + "&" & ActiveActionList(i).EmailOptions.Recipients + "&" & ActiveActionList(i).EmailOptions.Subject + "&" & ActiveActionList(i).EmailOptions.AttachmentFormat + "&" & ActiveActionList(i).EmailOptions.Body + "&" & ActiveActionList(i).EmailOptions.SMTPServer + "&" & ActiveActionList(i).EmailOptions.SMTPPort.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPAuthentication.ToString + "&" & ActiveActionList(i).EmailOptions.SMTPUser + "&" & "********&" & ActiveActionList(i).EmailOptions.FromAddress + "&" & ActiveActionList(i).EmailOptions.EmailSupressIfNoRecords.ToString + "&" & ActiveActionList(i).EmailOptions.UseSSL.ToString + "&" & ActiveActionList(i).SaveOptions.FileFormat + "&" & ActiveActionList(i).SaveOptions.DestinationDirectory + "&" & ActiveActionList(i).SaveOptions.FileName + "&" & ActiveActionList(i).SaveOptions.SaveSupressIfNoRecords.ToString + "&" & ActiveActionList(i).PrintOptions.PrinterName + "&" & ActiveActionList(i).PrintOptions.PrintOrientation + "&" & ActiveActionList(i).PrintOptions.PrintSupressIfNoRecords.ToString + "&" & ActiveActionList(i).LoggingEnabled.ToString + "&" & ActiveActionList(i).LogDirectory + "&" & ActiveActionList(i).LogFileName)
             Next
-                If Not ActiveParameterList Is Nothing Then
-                    sw.WriteLine("[Parameter List]")
-                    For y = 0 To ActiveParameterList.GetUpperBound(0)
-                        If Not ActiveParameterList(y) Is Nothing Then sw.WriteLine(ActiveParameterList(y).actionID.ToString + "&" & ActiveParameterList(y).ParameterName + "&" & ActiveParameterList(y).ParameterPrompt + "&" & ActiveParameterList(y).ParameterType + "&" & ActiveParameterList(y).ParameterMultiple.ToString + "&" & ActiveParameterList(y).Value)
-                    Next
-                End If
+            If Not ActiveParameterList Is Nothing Then
+                sw.WriteLine("[Parameter List]")
+                For y = 0 To ActiveParameterList.GetUpperBound(0)
+                    If Not ActiveParameterList(y) Is Nothing Then sw.WriteLine(ActiveParameterList(y).actionID.ToString + "&" & ActiveParameterList(y).ParameterName + "&" & ActiveParameterList(y).ParameterPrompt + "&" & ActiveParameterList(y).ParameterType + "&" & ActiveParameterList(y).ParameterMultiple.ToString + "&" & ActiveParameterList(y).Value)
+                Next
+            End If
 
             sw.Close()
             fs.Close()
@@ -787,7 +787,7 @@ Namespace Common
         End Function
 
         Public Shared Function stringReplace(ByVal inputString As String, ByVal replacements As String) As Object
-            If Split(inputString, "%{").GetUpperBound(0) > 0 Then
+            If inputString.Contains("%{") Then
                 Dim tempString As String = inputString
                 inputString = ""
                 Dim aTokens() As String = Split(tempString, "%{", , CompareMethod.Text)
