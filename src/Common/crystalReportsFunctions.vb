@@ -684,7 +684,7 @@ Public Class crystalReportsFunctions
                         ' deletion. The encrypted copy is then written under the plain name below.
                         ' Only the trimmed length is tested; the password itself is used
                         ' untrimmed.
-                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
+                        If ActiveActionList(iRecordNumber).EmailOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)
                         End If
@@ -714,7 +714,7 @@ Public Class crystalReportsFunctions
                     ' base name + .pdf, with the same text as user and owner password, 128-bit
                     ' strength (True), and AllowScreenReaders as the only permission granted.
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        If ActiveActionList(iRecordNumber).EmailOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
+                        If ActiveActionList(iRecordNumber).EmailOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             Dim password As String = ActiveActionList(iRecordNumber).EmailOptions.pdfPassword
                             Dim ReadPdf As PdfReader = New PdfReader(crDiskFileDestinationOptions.DiskFileName)
                             crDiskFileDestinationOptions.DiskFileName = tempFilePath & fileNameNoExtension & ".pdf"
@@ -817,7 +817,7 @@ Public Class crystalReportsFunctions
                     End If
 
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
-                        If ActiveActionList(iRecordNumber).emailoptions.requestreadreceipt Then
+                        If ActiveActionList(iRecordNumber).EmailOptions.requestreadreceipt Then
                             ' Read receipts use the Disposition-Notification-To header set to the
                             ' From address in angle brackets, on paid editions only.
                             objMailMessage.Headers.Add("Disposition-Notification-To", "<" & objMailMessage.From.ToString & ">")
@@ -1117,7 +1117,7 @@ Public Class crystalReportsFunctions
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
                         ' With a PDF password and a PDF export, the export goes to FileName plus
                         ' an underscore in the destination folder, and that file is queued for deletion.
-                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
+                        If ActiveActionList(iRecordNumber).SaveOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)
                         End If
@@ -1144,7 +1144,7 @@ Public Class crystalReportsFunctions
                         ' The underscored export is read and encrypted to the configured path with
                         ' the same user and owner password and only the AllowScreenReaders
                         ' permission, so the final file keeps the configured name.
-                        If ActiveActionList(iRecordNumber).SaveOptions.pdfpassword.trim.length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
+                        If ActiveActionList(iRecordNumber).SaveOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             Dim password As String = ActiveActionList(iRecordNumber).SaveOptions.pdfPassword
                             Dim ReadPdf As PdfReader = New PdfReader(crDiskFileDestinationOptions.DiskFileName)
                             crDiskFileDestinationOptions.DiskFileName = ActiveActionList(iRecordNumber).SaveOptions.DestinationDirectory + "\" + ActiveActionList(iRecordNumber).SaveOptions.FileName

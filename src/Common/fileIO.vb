@@ -152,7 +152,7 @@ Namespace Common
                         Case "Save"
                             actionPrefix = actionPrefix + "saveas=" + ActiveActionList(i).SaveOptions.DestinationDirectory + "\" + ActiveActionList(i).SaveOptions.FileName + "&"
                             actionPrefix = actionPrefix + "export=" + ActiveActionList(i).SaveOptions.FileFormat + "&"
-                            actionPrefix = actionPrefix + "pdfPassword=" + ActiveActionList(i).saveoptions.pdfPassword + "&"
+                            actionPrefix = actionPrefix + "pdfPassword=" + ActiveActionList(i).SaveOptions.pdfPassword + "&"
                             actionPrefix = actionPrefix + "SaveSupressIfNoRecords=" + ActiveActionList(i).SaveOptions.SaveSupressIfNoRecords.ToString + "&"
                     End Select
 
@@ -600,19 +600,19 @@ Namespace Common
                     Select Case settingName
                         Case "WORKSPACE_MODE"
                             If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
-                                TempSettingsList(0).workspaceModeDetails = str.Split(CChar("="))(1)
+                                TempSettingsList(0).WorkspaceModeDetails = str.Split(CChar("="))(1)
                             End If
                         Case "WORKSPACE_MODEDETAILS"
                             If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
-                                TempSettingsList(0).workspaceModeDetails = str.Split(CChar("="))(1)
+                                TempSettingsList(0).WorkspaceModeDetails = str.Split(CChar("="))(1)
                             End If
                         Case "WORKSPACE_MODELARGEICONS"
                             If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
-                                TempSettingsList(0).workspaceModeLargeIcons = str.Split(CChar("="))(1)
+                                TempSettingsList(0).WorkspaceModeLargeIcons = str.Split(CChar("="))(1)
                             End If
                         Case "WORKSPACE_MODESMALLICONS"
                             If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
-                                TempSettingsList(0).workspaceModeSmallIcons = str.Split(CChar("="))(1)
+                                TempSettingsList(0).WorkspaceModeSmallIcons = str.Split(CChar("="))(1)
                             End If
                     End Select
                 End If
