@@ -34,8 +34,7 @@ Namespace Common
         Public Shared Function writeSolutionV1(ByVal ActiveActionList As Array, ByVal ActiveParameterList As Array, ByVal ActiveSettingsList As Array, ByVal ActiveMultiDBAuthList As Array, ByVal filePath As String) As Boolean
             Dim outfile As New FileStream(filePath, FileMode.Create, FileAccess.Write)
             Dim outStream As New StreamWriter(outfile)
-            Dim byteArray As Byte
-            Dim ms As New MemoryStream(byteArray)
+            Dim ms As New MemoryStream()
             Dim msWriter As New StreamWriter(ms)
             outfile.Position = 0
             If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
@@ -251,7 +250,7 @@ Namespace Common
             Dim tempLogging As Boolean
             Dim logDir As String, logFil As String, requestReadReciept As String, tempPDFPass As String
             Dim emailSuppressIfNoRecords As Boolean, saveSupressIfNoRecords As Boolean, printSupressIfNoRecords As Boolean
-            Dim DelimArray As Array, DelimArrayVar2 As Array
+            Dim DelimArray As Array
             Dim i As Integer
             Dim actionindex As Integer = 0
             InStream.BaseStream.Seek(0, SeekOrigin.Begin)
@@ -462,8 +461,8 @@ Namespace Common
                                     If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
                                         tempLogging = True
                                         tempPath = str.Split(CChar("?"))(1).Split(CChar("&"))(i).Split(CChar("="))(1)
-                                        DelimArrayVar2 = tempPath.Split(CChar("\"))
-                                        logFil = DelimArrayVar2(DelimArrayVar2.Length - 1)
+                                        DelimArray = tempPath.Split(CChar("\"))
+                                        logFil = DelimArray(DelimArray.Length - 1)
                                         logDir = tempPath.Substring(0, tempPath.Length - logFil.Length).TrimEnd(CChar("\"))
                                     End If
                                 Case Else
@@ -661,39 +660,38 @@ Namespace Common
             'setting values to default
             settingsFromReader(0) = New settingsList(False, False, False, False, False, "")
 
-            Dim byteArray As New FileStream(filePath, FileMode.Open, FileAccess.Read)
+            Dim solutionFile As New FileStream(filePath, FileMode.Open, FileAccess.Read)
             Dim ms As MemoryStream
-            Dim actionLines(CInt(byteArray.Length - 1)) As Byte
-            Dim inStream As New StreamReader(byteArray)
+            Dim actionLines(CInt(solutionFile.Length - 1)) As Byte
+            Dim inStream As New StreamReader(solutionFile)
             If inStream.Peek() > -1 Then
                 Dim setLine As String = ""
                 setLine = inStream.ReadLine
                 Select Case setLine
                     Case ";ENCRYPTED"
-                        ReDim Preserve actionLines(CInt(byteArray.Length - 13))
-                        byteArray.Position = 12
-                        byteArray.Read(actionLines, 0, CInt(byteArray.Length - 12))
+                        ReDim Preserve actionLines(CInt(solutionFile.Length - 13))
+                        solutionFile.Position = 12
+                        solutionFile.Read(actionLines, 0, CInt(solutionFile.Length - 12))
                         If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
                             settingsFromReader(0).Encrypted = True
                         End If
                     Case ";PASSWORD"
-                        ReDim Preserve actionLines(CInt(byteArray.Length - 12))
-                        byteArray.Position = 11
-                        byteArray.Read(actionLines, 0, CInt(byteArray.Length - 11))
+                        ReDim Preserve actionLines(CInt(solutionFile.Length - 12))
+                        solutionFile.Position = 11
+                        solutionFile.Read(actionLines, 0, CInt(solutionFile.Length - 11))
                         If Not licenseFunctions.getLicensedVersion = "Selroro (Free Version)" Then
                             settingsFromReader(0).Password = Crypt.GetPassword(False)
                         End If
                     Case Else
-                        byteArray.Position = 0
-                        byteArray.Read(actionLines, 0, CInt(byteArray.Length))
+                        solutionFile.Position = 0
+                        solutionFile.Read(actionLines, 0, CInt(solutionFile.Length))
                 End Select
             End If
             ms = New MemoryStream(actionLines.Length)
             ms.Write(actionLines, 0, actionLines.Length)
-            byteArray.Close()
+            solutionFile.Close()
             Dim sMem As MemoryStream
             If settingsFromReader(0).Encrypted = True Then
-                sMem = New MemoryStream
                 sMem = Crypt.DecryptSolution(ms, "SOLUTION_KEY_PLACEHOLDER")
                 setList = readSolutionV1_getSettings(sMem, settingsFromReader)
                 actList = readSolutionV1(sMem)
@@ -701,7 +699,6 @@ Namespace Common
                 authList = readSolutionV1_getAuth(sMem)
                 sMem.Close()
             ElseIf settingsFromReader(0).Password <> "" Then
-                sMem = New MemoryStream
                 sMem = Crypt.DecryptSolution(ms, settingsFromReader(0).Password)
                 setList = readSolutionV1_getSettings(sMem, settingsFromReader)
                 actList = readSolutionV1(sMem)

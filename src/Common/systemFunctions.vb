@@ -41,11 +41,8 @@ Public Class systemFunctions
     Public Shared Function GetUserName() As String
         Dim UserName As String = New String(" "c, 50)
         Dim Length As Integer = 50
-        Dim RetVal As Integer
-        Dim strRetVal As String
-        RetVal = GetUserName(UserName, Length)
-        strRetVal = UserName.Substring(0, UserName.IndexOf(ControlChars.NullChar))
-        Return strRetVal
+        GetUserName(UserName, Length)
+        Return UserName.Substring(0, UserName.IndexOf(ControlChars.NullChar))
     End Function
 
     Public Shared Function WriteToRegistry(ByVal ParentKeyHive As Microsoft.Win32.RegistryHive, ByVal SubKeyName As String, ByVal ValueName As String, ByVal Value As Object) As Boolean
