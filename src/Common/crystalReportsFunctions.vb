@@ -1230,7 +1230,7 @@ Public Class crystalReportsFunctions
                    ByVal p_CharacterToFind As String, _
                    ByVal p_CharacterToReplaceWith As String)
 
-        Select Case CStr(p_Filename)
+        Select Case p_Filename
             Case Nothing, String.Empty
 
             Case Else
@@ -1242,21 +1242,19 @@ Public Class crystalReportsFunctions
                 Dim freader As New StreamReader(fstream)
                 Try
                     Dim str As String = freader.ReadToEnd
-                    ' CInt(True) is -1 in Visual Basic, so Case -1 means the search text was
-                    ' found. False converts to 0 and leaves the file unchanged.
-                    Select Case CInt(str.Contains(p_CharacterToFind))
-                        Case -1
-                            str = str.Replace(p_CharacterToFind, p_CharacterToReplaceWith)
-                            fstream.Position = 0
-                            ' SetLength trims the file to the new text's character count before
-                            ' writing, so when a replacement shortens the text, the old tail is
-                            ' cut off.
-                            fstream.SetLength(str.Length)
-                            fwriter.Write(str)
-                            ' Flush pushes the writer's buffer into the stream before Finally
-                            ' closes it.
-                            fwriter.Flush()
-                    End Select
+                    ' Without the search text, the file is left unchanged.
+                    If str.Contains(p_CharacterToFind) Then
+                        str = str.Replace(p_CharacterToFind, p_CharacterToReplaceWith)
+                        fstream.Position = 0
+                        ' SetLength trims the file to the new text's character count before
+                        ' writing, so when a replacement shortens the text, the old tail is
+                        ' cut off.
+                        fstream.SetLength(str.Length)
+                        fwriter.Write(str)
+                        ' Flush pushes the writer's buffer into the stream before Finally
+                        ' closes it.
+                        fwriter.Flush()
+                    End If
                 Catch ex As Exception
                     ' Errors are shown and then swallowed, and the file is closed either way.
                     MsgBox(ex.Message)
