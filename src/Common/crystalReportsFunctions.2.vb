@@ -19,7 +19,7 @@ Public Class crystalReportsFunctions
     ''' </summary>
     Public Shared Function getCrystalReport(ByVal ActiveActionList As Array, ByVal ActiveParameterList As Array, ByVal ActiveMultiDBAuthList As Array, ByVal iRecordNumber As Integer) As ReportDocument
 
-        Dim PDFTempFileName As String = ""
+        Dim reportFileName As String = ""
 
         ' Edition checks compare against this exact text. Any other value from getLicensedVersion
         ' counts as a paid edition.
@@ -32,28 +32,28 @@ Public Class crystalReportsFunctions
         End If
         If ActiveActionList(iRecordNumber).FileType = "Encrypted Report" Then
             ' Decrypt them Crystal Report
-            PDFTempFileName = Crypt.DecryptFile(ActiveActionList(iRecordNumber).FileName)
+            reportFileName = Crypt.DecryptFile(ActiveActionList(iRecordNumber).FileName)
             ' DecryptFile's result is the name loaded below. An empty string is treated as
             ' failure.
-            If PDFTempFileName = "" Then
+            If reportFileName = "" Then
                 MsgBox("Unable to decrypt the Crystal Report file. Please verify your registration and try again.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly)
                 Exit Function
             End If
         Else
-            PDFTempFileName = ActiveActionList(iRecordNumber).FileName
+            reportFileName = ActiveActionList(iRecordNumber).FileName
         End If
         Dim crReport As New ReportDocument
         Try
             ' OpenReportByTempCopy has the engine work from its own temporary copy, which is why
             ' the loaded file can be removed in the next block.
-            crReport.Load(PDFTempFileName, OpenReportMethod.OpenReportByTempCopy)
+            crReport.Load(reportFileName, OpenReportMethod.OpenReportByTempCopy)
         Catch ex As System.Exception
             MsgBox("Exception: " + ex.Message)
             If (Not ex.InnerException Is Nothing) Then
                 MsgBox("Inner Exception: " + ex.InnerException.Message.ToString)
             End If
             MsgBox("Error. Unable to load the Crystal Report file.", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly)
-            If ActiveActionList(iRecordNumber).FileType = "Encrypted Report" Then System.IO.File.Delete(PDFTempFileName)
+            If ActiveActionList(iRecordNumber).FileType = "Encrypted Report" Then System.IO.File.Delete(reportFileName)
             crReport.Dispose()
             Return Nothing
         End Try
@@ -62,15 +62,13 @@ Public Class crystalReportsFunctions
         ' folder, which is where the decrypted copy ends up. A report file opened in place
         ' elsewhere is never deleted.
         Try
-            Dim reportfn As String
-            reportfn = PDFTempFileName
             ' if string ends with .tmp and is contained in the TEMP folder, then erase it.
-            If reportfn.EndsWith("tmp") = True Then
+            If reportFileName.EndsWith("tmp") = True Then
                 ' GetTempPath ends with a backslash and GetDirectoryName does not, so one is
                 ' appended before comparing. For example, "C:\Temp\abc.tmp" gives "C:\Temp" + "\",
                 ' which matches a temp path of "C:\Temp\".
-                If Path.GetDirectoryName(reportfn) & "\" = Path.GetTempPath Then
-                    File.Delete(reportfn)
+                If Path.GetDirectoryName(reportFileName) & "\" = Path.GetTempPath Then
+                    File.Delete(reportFileName)
                 End If
             End If
         Catch ex As Exception

@@ -237,7 +237,7 @@ Public Class fileIO
         Dim sReader As StreamReader
         sReader = New StreamReader(ms)
         Dim inputLine As String
-        Dim tempActing(0) As actionList ' Empty temp action list
+        Dim tempActionList(0) As actionList ' Empty temp action list
         Dim tempEmailOptions() As emailOptionList
         Dim tempSaveOptions() As saveOptionList
         Dim tempPrintOptions() As printOptionList
@@ -324,7 +324,7 @@ Public Class fileIO
 
 
         Dim i As Integer
-        Dim a As Integer = 0
+        Dim actionIndex As Integer = 0
 
         sReader.BaseStream.Seek(0, SeekOrigin.Begin)
 
@@ -567,9 +567,9 @@ Public Class fileIO
 
                     '  Redim temp action list dynamic array
                     '------------------------------------------
-                    ReDim Preserve tempActing(a)
+                    ReDim Preserve tempActionList(actionIndex)
 
-                    tempActing(a) = New actionList(0, "", "", "", True, False, "", "", "", "", False, False, "", tempViewerOptions(0), tempEmailOptions(0), tempSaveOptions(0), tempPrintOptions(0), False, "", "")
+                    tempActionList(actionIndex) = New actionList(0, "", "", "", True, False, "", "", "", "", False, False, "", tempViewerOptions(0), tempEmailOptions(0), tempSaveOptions(0), tempPrintOptions(0), False, "", "")
 
 
                     ' Populate Viewer Options Properties
@@ -639,8 +639,8 @@ Public Class fileIO
 
                     ' Populate properties
                     '------------------------------------------
-                    With tempActing(a)
-                        .ID = a
+                    With tempActionList(actionIndex)
+                        .ID = actionIndex
                         .Action = actionAction
                         .DatabaseLogin = actionDatabaseLogin
                         .DatabaseServer = actionDatabaseServer
@@ -661,14 +661,14 @@ Public Class fileIO
                         .LogDirectory = LogDirectory
                         .LogFileName = LogFileName
                     End With
-                    a = a + 1
+                    actionIndex = actionIndex + 1
                 End If
                 '  End loading action details
             End If
             '  End ReadLine If statement
         End While
 
-        readSolutionV1 = tempActing
+        readSolutionV1 = tempActionList
     End Function
 
     Public Shared Function readSolutionV1_getParameters(ByVal ms As MemoryStream) As Array
@@ -1004,12 +1004,10 @@ Public Class fileIO
             '----------------------------------
             If Not replacements = "" Then
                 If replacements.Split(";").GetUpperBound(0) > 0 Then
-                    Dim rep2 As String = ""
-                    For Each rep1 As String In replacements.Split(";")
-                        rep2 = rep1
+                    For Each replacement As String In replacements.Split(";")
                         Try
-                            If rep2.Split("=").Length > 1 Then
-                                inputString = inputString.Replace("%" + rep2.Split("=")(0) + "%", rep2.Split("=")(1))
+                            If replacement.Split("=").Length > 1 Then
+                                inputString = inputString.Replace("%" + replacement.Split("=")(0) + "%", replacement.Split("=")(1))
                             End If
                         Catch ex As Exception
                         End Try
