@@ -97,10 +97,10 @@ Public Class Crypt
         ms.Position = 0
         ms.Read(buffer, 0, CInt(ms.Length))
 
-        Dim csEncryptor As New CryptoStream(ms2, rmCipher.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Write)
+        Dim csDecryptor As New CryptoStream(ms2, rmCipher.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Write)
 
-        csEncryptor.Write(buffer, 0, buffer.Length)
-        csEncryptor.FlushFinalBlock()
+        csDecryptor.Write(buffer, 0, buffer.Length)
+        csDecryptor.FlushFinalBlock()
         ms2.Position = 0
 
         Return ms2
@@ -148,19 +148,19 @@ Public Class Crypt
             bytKey = Crypt.CreateKey(company)
             Dim bytIV() As Byte
             bytIV = Crypt.CreateIV(company)
-            Dim csEncrypt As CryptoStream
+            Dim csDecrypt As CryptoStream
             Dim rmCipher As RijndaelManaged
             rmCipher = New RijndaelManaged
-            csEncrypt = New CryptoStream(fsWrite, rmCipher.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Write)
+            csDecrypt = New CryptoStream(fsWrite, rmCipher.CreateDecryptor(bytKey, bytIV), CryptoStreamMode.Write)
 
             While fileCurrentSize < fileLength
                 bytesRead = fsRead.Read(buffer, 0, 4096)
-                csEncrypt.Write(buffer, 0, bytesRead)
+                csDecrypt.Write(buffer, 0, bytesRead)
                 fileCurrentSize += bytesRead
             End While
 
-            csEncrypt.FlushFinalBlock()
-            csEncrypt.Close()
+            csDecrypt.FlushFinalBlock()
+            csDecrypt.Close()
 
             fsRead.Close()
             fsWrite.Close()
