@@ -680,9 +680,9 @@ Public Class crystalReportsFunctions
                 If ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).EmailOptions.EmailSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
                         ' With a PDF password on a non-free edition and a PDF export, the export
-                        ' goes to the same name plus an underscore, e.g. Sales.pdf_, and that file is queued for
-                        ' deletion. The encrypted copy is then written under the plain name below.
-                        ' Only the trimmed length is tested; the password itself is used
+                        ' goes to the same name plus an underscore, e.g. Sales.pdf_, and that file is
+                        ' queued for deletion. The encrypted copy is then written under the plain name
+                        ' below. Only the trimmed length is tested; the password itself is used
                         ' untrimmed.
                         If ActiveActionList(iRecordNumber).EmailOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
@@ -1116,7 +1116,8 @@ Public Class crystalReportsFunctions
                 If ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = False Or (ActiveActionList(iRecordNumber).SaveOptions.SaveSupressIfNoRecords = True And crReport.Rows.Count > 0) Then
                     If licenseFunctions.getLicensedVersion <> "Selroro (Free Version)" Then
                         ' With a PDF password and a PDF export, the export goes to FileName plus
-                        ' an underscore in the destination folder, and that file is queued for deletion.
+                        ' an underscore in the destination folder, and that file is queued for
+                        ' deletion.
                         If ActiveActionList(iRecordNumber).SaveOptions.pdfPassword.Trim.Length > 0 And .ExportFormatType = CrystalDecisions.Shared.ExportFormatType.PortableDocFormat Then
                             crDiskFileDestinationOptions.DiskFileName &= "_"
                             filesToDelete.Add(crDiskFileDestinationOptions.DiskFileName)
